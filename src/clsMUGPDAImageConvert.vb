@@ -169,9 +169,9 @@ ErrHnd:
 
     If nWsqLenDLL < 0 Then
       sErrText = ""
-      ' All 256 bytes are copied one character each, so unused bytes after the message stay in the
-      ' text.
+      ' The message is copied one character each up to its terminating NUL.
       For rtn = 0 To 255
+        If byErrText(rtn) = 0 Then Exit For
         sErrText = sErrText & ChrW(byErrText(rtn))
       Next
       m_sLastError = nWsqLenDLL.ToString & " " & sErrText

@@ -80,7 +80,7 @@ Public Class clsMUGPDAImageConvertTests
   Public Sub ConvertBMPtoWSQFailsOnABadFile()
     File.WriteAllText(m_sFileName & ".BMP", "no bitmap")
     Assert.Equal(1, m_oConvert.ConvertBMPtoWSQ(m_sFileName & ".BMP", m_sFileName & ".WSQ", 2))
-    Assert.StartsWith("-1 DwpBmpToWsq: the buffer is no BMP", m_oConvert.LastError())
+    Assert.Equal("-1 DwpBmpToWsq: the buffer is no BMP", m_oConvert.LastError())
     Assert.Equal(1, m_oConvert.ConvertBMPtoWSQ(m_sFileName & ".missing", m_sFileName & ".WSQ", 2))
     Assert.StartsWith("MUGPDAImageConvert.ConvertBMPtoWSQ: 53", m_oConvert.LastError())
   End Sub
