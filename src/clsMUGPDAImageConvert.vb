@@ -143,7 +143,7 @@ ErrHnd:
     Dim byWsqPack() As Byte
     Const ERR_TEXT_MAX_SIZE As Integer = 256
     Dim nBitrate As Integer
-    Dim rtn As Integer
+    Dim nIndex As Integer
 
     ConvertBMPtoWSQ = 1 'set error condition
 
@@ -170,9 +170,9 @@ ErrHnd:
     If nWsqLenDLL < 0 Then
       sErrText = ""
       ' The message is copied one character each up to its terminating NUL.
-      For rtn = 0 To 255
-        If byErrText(rtn) = 0 Then Exit For
-        sErrText = sErrText & ChrW(byErrText(rtn))
+      For nIndex = 0 To 255
+        If byErrText(nIndex) = 0 Then Exit For
+        sErrText = sErrText & ChrW(byErrText(nIndex))
       Next
       m_sLastError = nWsqLenDLL.ToString & " " & sErrText
       ConvertBMPtoWSQ = 1 'set error condition
